@@ -47,10 +47,10 @@ Module Module1
 
             For A = 0 To UBound(cmdArgs)
                 ' Only the text between the first and second colon becomes the value. For example,
-                ' "-i:1:2" yields "1".
+                ' "-i:1:2" yields "1". An argument without a colon gets an empty value.
                 cmdargSplit = Split(cmdArgs(A), ":")
                 ArgName = cmdargSplit(0)
-                ArgValue = cmdargSplit(1)
+                ArgValue = If(UBound(cmdargSplit) > 0, cmdargSplit(1), "")
                 Select Case ArgName
                     Case "-d"
                         ' Longer values are cut to three characters, so "dfw01" becomes "dfw".
@@ -338,6 +338,7 @@ Module Module1
                 Console.WriteLine("RBA START DATA:")
                 Console.WriteLine("Invalid Datacenter specified")
                 Console.WriteLine("RBA END DATA:")
+                End
         End Select
         ' Only these fixed keys go into the answer file. The datacenter hub values reach the agent
         ' later, when RewriteCFGFile writes robot.cfg.
@@ -380,6 +381,7 @@ Module Module1
             Console.WriteLine("-----END EXCEPTION-----")
             Console.WriteLine(vcInstallName)
             Console.WriteLine("RBA END DATA:")
+            End
 
         End Try
         VCRedistInstall.WaitForExit()
@@ -418,6 +420,7 @@ Module Module1
             Console.WriteLine("-----END EXCEPTION-----")
             Console.WriteLine(Installname)
             Console.WriteLine("RBA END DATA:")
+            End
 
         End Try
         NimbusInstall.WaitForExit()
@@ -515,6 +518,7 @@ Module Module1
                 Console.WriteLine("RBA START DATA:")
                 Console.WriteLine("Invalid Datacenter specified")
                 Console.WriteLine("RBA END DATA:")
+                End
         End Select
 
         ' The agent service is stopped before its configuration is replaced. Stop throws if the
@@ -561,7 +565,7 @@ Module Module1
             objWriter.WriteLine("   audit = yes")
             objWriter.WriteLine("   robot_mode = normal")
             objWriter.WriteLine("   ssl_mode = 0")
-            objWriter.WriteLine("   ssl_cipher = ALL:!ADH:!NULL:!EXPORT56:RC4+RSA:+MEDIUM:!LOW:+SSLv3:+TLSv1:!SSLv2:!EXP:!eNULL")
+            objWriter.WriteLine("   ssl_cipher = ALL:!ADH:!NULL:!EXPORT56:!RC4:+MEDIUM:!LOW:+TLSv1:!SSLv2:!EXP:!eNULL")
             objWriter.WriteLine("   access_0 = 0")
             objWriter.WriteLine("   access_1 = 1")
             objWriter.WriteLine("   access_2 = 2")
@@ -607,7 +611,7 @@ Module Module1
             objWriter3.WriteLine("   audit = yes")
             objWriter3.WriteLine("   robot_mode = normal")
             objWriter3.WriteLine("   ssl_mode = 0")
-            objWriter3.WriteLine("   ssl_cipher = ALL:!ADH:!NULL:!EXPORT56:RC4+RSA:+MEDIUM:!LOW:+SSLv3:+TLSv1:!SSLv2:!EXP:!eNULL")
+            objWriter3.WriteLine("   ssl_cipher = ALL:!ADH:!NULL:!EXPORT56:!RC4:+MEDIUM:!LOW:+TLSv1:!SSLv2:!EXP:!eNULL")
             objWriter3.WriteLine("   access_0 = 0")
             objWriter3.WriteLine("   access_1 = 1")
             objWriter3.WriteLine("   access_2 = 2")

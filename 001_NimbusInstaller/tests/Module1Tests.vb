@@ -73,6 +73,14 @@ Public Class Module1Tests
         Assert.Equal({registry}, Directory.GetFileSystemEntries(work))
     End Sub
 
+    <Fact>
+    Public Sub StopsAtAnUnknownDatacenter()
+        SetValue(Cpu, "Identifier", "Intel64 Family 6 Model 85 Stepping 7")
+        Dim output = Run("-d:XYZ", "-s:678", "-a:12345", "-i:203.0.113.5", "-t:Skip", "-f:Skip")
+        Assert.EndsWith("FAILURE - DataCenter" & vbLf & "RBA END STATUS:" & vbLf & "RBA START DATA:" & vbLf &
+                        "Invalid Datacenter specified" & vbLf & "RBA END DATA:" & vbLf, output)
+    End Sub
+
     ' In this process: Mono reads MONO_REGISTRY_PATH once, at the first registry access.
     <Fact>
     Public Sub UnpacksThePackageForTheBitLevelAndWritesTheAnswerFile()

@@ -94,6 +94,7 @@ namespace RobotInstallActions
             String robotCfgPath = installDir + "robot\\robot.cfg";
             StreamReader replaceValues = new StreamReader(sourceDir + "nms-robot-vars.cfg");
             String fileText = replaceValues.ReadToEnd();
+            replaceValues.Close();
             // Each element is a "KEY = value" line, and its key must match a ~TAG in the skeleton
             // below without the '~'.
             String[] lines = fileText.Split('\n');
@@ -447,9 +448,8 @@ namespace RobotInstallActions
         private String getSystemArchitecture()
         {
             String architectureType = "32";
-            // PROCESSOR_ARCHITEW6432 is set only for a 32-bit process running on 64-bit Windows. A
-            // 64-bit process sees it empty and gets "32" here.
-            Boolean x64_architecture = (!String.IsNullOrEmpty(Environment.GetEnvironmentVariable("PROCESSOR_ARCHITEW6432")));
+            // The bit level of Windows itself, whether this process runs as 32-bit or 64-bit.
+            Boolean x64_architecture = Environment.Is64BitOperatingSystem;
             if (x64_architecture)
             {
                 architectureType = "64";
@@ -579,12 +579,12 @@ namespace RobotInstallActions
                 // similar, relative to the current drive root.
                 if (!String.IsNullOrEmpty(installDir))
                 {
-                    // Each Delete is recursive and throws if the folder is missing. The empty
+                    // Each Delete is recursive and runs only for a folder that exists. The empty
                     // catch below keeps Rollback itself from failing.
-                    Directory.Delete(installDir + "\\bin", true);
-                    Directory.Delete(installDir + "\\probes", true);
-                    Directory.Delete(installDir + "\\robot", true);
-                    Directory.Delete(installDir + "\\archive", true);
+                    if (Directory.Exists(installDir + "\\bin")) Directory.Delete(installDir + "\\bin", true);
+                    if (Directory.Exists(installDir + "\\probes")) Directory.Delete(installDir + "\\probes", true);
+                    if (Directory.Exists(installDir + "\\robot")) Directory.Delete(installDir + "\\robot", true);
+                    if (Directory.Exists(installDir + "\\archive")) Directory.Delete(installDir + "\\archive", true);
                 }
 
             }
@@ -613,6 +613,10 @@ namespace RobotInstallActions
                 nmsControl("remove");
             }
             catch (Exception ) {}
+            finally
+            {
+                if (log != null) log.Close();
+            }
         }
         #endregion
         #region Destructor

@@ -59,7 +59,11 @@ public class RobotConfigurerTests : IDisposable
         Assert.False(File.Exists(installDir + "robot\\robot.cfg"));
         Assert.Contains("<spooler>", File.ReadAllText(installDir + "robot\\spooler.cfg"));
         Assert.Contains("<hdb>", File.ReadAllText(installDir + "probes\\service\\hdb\\hdb.cfg"));
-        Assert.Contains("<robot_update>", File.ReadAllText(installDir + "robot\\pkg\\inst\\installed.pkg"));
+        string installed = File.ReadAllText(installDir + "robot\\pkg\\inst\\installed.pkg");
+        Assert.Contains("<robot_update>", installed);
+        // This test runs as a 64-bit process on a 64-bit system.
+        Assert.Contains("<win64>", installed);
+        Assert.Contains("<vs2008_redist_x64>", installed);
     }
 
     [Fact]

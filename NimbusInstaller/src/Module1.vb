@@ -255,7 +255,7 @@ Module Module1
     ''' even if "86" also appears, because "64" is tested first.
     ''' </summary>
     Sub GetOSBitLevel()
-        Dim bitLevelKey = Registry.LocalMachine.OpenSubKey("HARDWARE\\DESCRIPTION\\System\\CentralProcessor\\0")
+        Dim bitLevelKey = Registry.LocalMachine.OpenSubKey("HARDWARE\DESCRIPTION\System\CentralProcessor\0")
         Dim bitLevel As String
         If bitLevelKey Is Nothing Then
             Console.WriteLine("RBA START STATUS:")
@@ -435,7 +435,7 @@ Module Module1
     ''' result is False.
     ''' </summary>
     Function TestForSCOM()
-        Dim TestKey = Registry.LocalMachine.OpenSubKey("SYSTEM\\CurrentControlSet\\services\\HealthService")
+        Dim TestKey = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\services\HealthService")
         Dim AgentRegVer As String
         If TestKey Is Nothing Then
             Return False

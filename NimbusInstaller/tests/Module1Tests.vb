@@ -86,8 +86,7 @@ Public Class Module1Tests
     Public Sub UnpacksThePackageForTheBitLevelAndWritesTheAnswerFile()
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", registry)
         Directory.SetCurrentDirectory(work)
-        ' The same name as GetOSBitLevel's, doubled backslashes and all, so that Mono hands both the same key.
-        Using key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(Cpu.Replace("\", "\\"))
+        Using key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(Cpu)
             key.SetValue("Identifier", "Intel64 Family 6 Model 85 Stepping 7")
             Assert.Equal("C:\rs-pkgs\nimsoft-robot-x64.msi", ExtractFiles("Skip", "Skip"))
             Assert.Equal(Payload("nimsoft-robot-x64.msi"), File.ReadAllBytes("C:\rs-pkgs\nimsoft-robot-x64.msi"))

@@ -291,7 +291,7 @@ Module Module1
         Dim HubAlias As String = ""
         Dim alternateHubAlias As String = ""
         Dim alternateHubIP As String = ""
-        Dim WindowsOrLinuxAlternate = ""
+        Dim alternateHubrobotname = ""
         Dim Hubrobotname As String = ""
         ' Append is False, so any answer file from an earlier run is replaced.
         Dim objWriter As New System.IO.StreamWriter("C:\rs-pkgs\nms-robot-vars.cfg", False)
@@ -308,28 +308,28 @@ Module Module1
                 HubAlias = "dfwhub03"
                 Hubrobotname = "hubnode3-dfw.example"
                 alternateHubAlias = "dfwhub04"
-                WindowsOrLinuxAlternate = "hubnode4-dfw.example"
+                alternateHubrobotname = "hubnode4-dfw.example"
                 alternateHubIP = "203.0.113.11"
             Case "IAD"
                 HubIP = "203.0.113.20"
                 HubAlias = "iadhub01"
                 Hubrobotname = "hubnode1-iad.example"
                 alternateHubAlias = "iadhub02"
-                WindowsOrLinuxAlternate = "hubnode2-iad.example"
+                alternateHubrobotname = "hubnode2-iad.example"
                 alternateHubIP = "203.0.113.21"
             Case "LON"
                 HubIP = "203.0.113.30"
                 HubAlias = "lonhub01"
                 Hubrobotname = "hubnode1-lon.example"
                 alternateHubAlias = "lonhub02"
-                WindowsOrLinuxAlternate = "hubnode2-lon.example"
+                alternateHubrobotname = "hubnode2-lon.example"
                 alternateHubIP = "203.0.113.31"
             Case "ORD"
                 HubIP = "203.0.113.40"
                 HubAlias = "ordhub01"
                 Hubrobotname = "hubnode1-ord.example"
                 alternateHubAlias = "ordhub02"
-                WindowsOrLinuxAlternate = "hubnode2-ord.example"
+                alternateHubrobotname = "hubnode2-ord.example"
                 alternateHubIP = "203.0.113.41"
             Case Else
                 Console.WriteLine("RBA START STATUS:")
@@ -436,13 +436,13 @@ Module Module1
     ''' </summary>
     Function TestForSCOM()
         Dim TestKey = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\services\HealthService")
-        Dim AgentRegVer As String
+        Dim AgentDisplayName As String
         If TestKey Is Nothing Then
             Return False
         Else
-            AgentRegVer = TestKey.GetValue("DisplayName")
+            AgentDisplayName = TestKey.GetValue("DisplayName")
         End If
-        If InStr(AgentRegVer, "Center") <> 0 Then
+        If InStr(AgentDisplayName, "Center") <> 0 Then
             Return True
         Else
             Return False
@@ -455,14 +455,14 @@ Module Module1
     ''' </summary>
     Sub CleanUpFiles(ByVal MSIName As String)
         Dim MSIFile = MSIName
-        Dim answerDir = "C:\rs-pkgs\nms-robot-vars.cfg"
+        Dim answerFile = "C:\rs-pkgs\nms-robot-vars.cfg"
         Dim vcInstall = "C:\rs-pkgs\vcredist.exe"
 
         If System.IO.File.Exists(MSIFile) Then
             System.IO.File.Delete(MSIFile)
         End If
-        If System.IO.File.Exists(answerDir) Then
-            System.IO.File.Delete(answerDir)
+        If System.IO.File.Exists(answerFile) Then
+            System.IO.File.Delete(answerFile)
         End If
         If System.IO.File.Exists(vcInstall) Then
             System.IO.File.Delete(vcInstall)
@@ -471,11 +471,11 @@ Module Module1
     End Sub
 
     Private Sub RewriteCFGFile(ByVal Datacenter As String, ByVal ServerNumber As String, ByVal AccountNumber As String, ByVal IPAddress As String)
-        Dim Hubip As String = ""
+        Dim HubIP As String = ""
         Dim HubAlias As String = ""
         Dim alternateHubAlias As String = ""
         Dim alternateHubIP As String = ""
-        Dim WindowsOrLinuxAlternate = ""
+        Dim alternateHubrobotname = ""
         Dim Hubrobotname As String = ""
         Dim RobotName As String = AccountNumber & "-" & ServerNumber
         Dim PrimaryIPAddress As String = IPAddress
@@ -488,28 +488,28 @@ Module Module1
                 HubAlias = "dfwhub03"
                 Hubrobotname = "hubnode3-dfw.example"
                 alternateHubAlias = "dfwhub04"
-                WindowsOrLinuxAlternate = "hubnode4-dfw.example"
+                alternateHubrobotname = "hubnode4-dfw.example"
                 alternateHubIP = "203.0.113.11"
             Case "IAD"
                 HubIP = "203.0.113.20"
                 HubAlias = "iadhub01"
                 Hubrobotname = "hubnode1-iad.example"
                 alternateHubAlias = "iadhub02"
-                WindowsOrLinuxAlternate = "hubnode2-iad.example"
+                alternateHubrobotname = "hubnode2-iad.example"
                 alternateHubIP = "203.0.113.21"
             Case "LON"
                 HubIP = "203.0.113.30"
                 HubAlias = "lonhub01"
                 Hubrobotname = "hubnode1-lon.example"
                 alternateHubAlias = "lonhub02"
-                WindowsOrLinuxAlternate = "hubnode2-lon.example"
+                alternateHubrobotname = "hubnode2-lon.example"
                 alternateHubIP = "203.0.113.31"
             Case "ORD"
                 HubIP = "203.0.113.40"
                 HubAlias = "ordhub01"
                 Hubrobotname = "hubnode1-ord.example"
                 alternateHubAlias = "ordhub02"
-                WindowsOrLinuxAlternate = "hubnode2-ord.example"
+                alternateHubrobotname = "hubnode2-ord.example"
                 alternateHubIP = "203.0.113.41"
             Case Else
                 Console.WriteLine("RBA START STATUS:")
@@ -549,7 +549,7 @@ Module Module1
             objWriter.WriteLine("   secondary_hub = " & alternateHubAlias)
             objWriter.WriteLine("   secondary_hubip = " & alternateHubIP)
             objWriter.WriteLine("   secondary_hubport = 48002")
-            objWriter.WriteLine("   secondary_hubrobotname = " & WindowsOrLinuxAlternate)
+            objWriter.WriteLine("   secondary_hubrobotname = " & alternateHubrobotname)
             objWriter.WriteLine("   loglevel = 0")
             objWriter.WriteLine("   autoremove = yes")
             objWriter.WriteLine("   suspend_on_loopback_only = no")
@@ -595,7 +595,7 @@ Module Module1
             objWriter3.WriteLine("   secondary_hub = " & alternateHubAlias)
             objWriter3.WriteLine("   secondary_hubip = " & alternateHubIP)
             objWriter3.WriteLine("   secondary_hubport = 48002")
-            objWriter3.WriteLine("   secondary_hubrobotname = " & WindowsOrLinuxAlternate)
+            objWriter3.WriteLine("   secondary_hubrobotname = " & alternateHubrobotname)
             objWriter3.WriteLine("   loglevel = 0")
             objWriter3.WriteLine("   autoremove = yes")
             objWriter3.WriteLine("   suspend_on_loopback_only = no")

@@ -15,11 +15,8 @@ Module Module1
         Dim cmdargSplit As System.Array
         Dim Datacenter As String = ""    'CmdArg1
         Dim AccountNumber As String = "" ' CmdArg3
-        Dim IPAddress As String = ""
         Dim ServerNumber As String = "" 'CmdArg2
         Dim PrimaryIPAddress As String = "" 'CmdArg4
-        Dim PrimaryIPAlias As String = ""
-        Dim TypeIs As String = ""
         Dim ArgName As String = ""
         Dim ArgValue As String = ""
         Dim CustMinD As String
@@ -297,8 +294,6 @@ Module Module1
         Dim objWriter As New System.IO.StreamWriter("C:\rs-pkgs\nms-robot-vars.cfg", False)
         ' For example, account 12345 and server 678 give "12345-678".
         Dim RobotName As String = AccountNumber & "-" & ServerNumber
-        Dim PrimaryIPAddress As String = IPAddress
-        Dim OSUser1 As String = AccountNumber
 
         ' DFW, SAT and HKG share one hub pair. RewriteCFGFile holds the same table, and both
         ' copies must be changed together.
@@ -358,7 +353,7 @@ Module Module1
         pii.RedirectStandardOutput = True
         pii.RedirectStandardError = True
         pii.CreateNoWindow = True
-        pii.WorkingDirectory = Environment.SystemDirectory.ToString()
+        pii.WorkingDirectory = Environment.SystemDirectory
         ' Output redirection requires UseShellExecute to be False.
         pii.UseShellExecute = False
         Dim VCRedistInstall As New Process()
@@ -398,7 +393,7 @@ Module Module1
         pi.RedirectStandardOutput = True
         pi.RedirectStandardError = True
         pi.CreateNoWindow = True
-        pi.WorkingDirectory = Environment.SystemDirectory.ToString()
+        pi.WorkingDirectory = Environment.SystemDirectory
         pi.UseShellExecute = False
         Dim NimbusInstall As New Process()
         Try
@@ -454,12 +449,11 @@ Module Module1
     ''' C:\rs-pkgs folder itself is left in place.
     ''' </summary>
     Sub CleanUpFiles(ByVal MSIName As String)
-        Dim MSIFile = MSIName
         Dim answerFile = "C:\rs-pkgs\nms-robot-vars.cfg"
         Dim vcInstall = "C:\rs-pkgs\vcredist.exe"
 
-        If System.IO.File.Exists(MSIFile) Then
-            System.IO.File.Delete(MSIFile)
+        If System.IO.File.Exists(MSIName) Then
+            System.IO.File.Delete(MSIName)
         End If
         If System.IO.File.Exists(answerFile) Then
             System.IO.File.Delete(answerFile)
@@ -478,8 +472,6 @@ Module Module1
         Dim alternateHubrobotname = ""
         Dim Hubrobotname As String = ""
         Dim RobotName As String = AccountNumber & "-" & ServerNumber
-        Dim PrimaryIPAddress As String = IPAddress
-        Dim OSUser1 As String = AccountNumber
 
 
         Select Case UCase(Datacenter)
@@ -542,7 +534,7 @@ Module Module1
             objWriter.WriteLine("   hubrobotname = " & Hubrobotname)
             objWriter.WriteLine("   robotname = " & RobotName)
             ' The address given with -i becomes the alias, while robotip stays on loopback.
-            objWriter.WriteLine("   robotip_alias = " & PrimaryIPAddress)
+            objWriter.WriteLine("   robotip_alias = " & IPAddress)
             objWriter.WriteLine("   secondary_domain = Gallerel")
             ' The secondary hub is the alternate from the datacenter table and uses the same port,
             ' 48002, as the primary.
@@ -590,7 +582,7 @@ Module Module1
             objWriter3.WriteLine("   hubport = 48002")
             objWriter3.WriteLine("   hubrobotname = " & Hubrobotname)
             objWriter3.WriteLine("   robotname = " & RobotName)
-            objWriter3.WriteLine("   robotip_alias = " & PrimaryIPAddress)
+            objWriter3.WriteLine("   robotip_alias = " & IPAddress)
             objWriter3.WriteLine("   secondary_domain = Gallerel")
             objWriter3.WriteLine("   secondary_hub = " & alternateHubAlias)
             objWriter3.WriteLine("   secondary_hubip = " & alternateHubIP)

@@ -449,8 +449,7 @@ namespace RobotInstallActions
         {
             String architectureType = "32";
             // The bit level of Windows itself, whether this process runs as 32-bit or 64-bit.
-            Boolean x64_architecture = Environment.Is64BitOperatingSystem;
-            if (x64_architecture)
+            if (Environment.Is64BitOperatingSystem)
             {
                 architectureType = "64";
             }
